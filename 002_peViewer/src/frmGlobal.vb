@@ -221,3 +221,35 @@ Module frmGlobal
     End Function
 
 End Module
+
+Public Structure windowType
+    Dim top As Integer
+    Dim left As Integer
+    Dim width As Integer
+    Dim height As Integer
+    Dim windowState As FormWindowState
+    Dim open As Boolean
+End Structure
+
+Public Structure printerType
+    Dim marginTop As Single
+    Dim marginLeft As Single
+    Dim marginBottom As Single
+    Dim marginRight As Single
+    Dim landscapeFlag As Boolean
+    Dim aspectFlag As Boolean
+End Structure
+
+''' <summary>
+''' One data file: name(c), data(c) (one value a sample), min(c), max(c) and format(c) for each
+''' channel c; channel 0 is time in seconds.
+''' </summary>
+Public Structure rawDataType
+    Dim fileName As String
+    Dim name() As String
+    Dim points As Integer
+    Dim data()() As Single
+    Dim min() As Single
+    Dim max() As Single
+    Dim format() As String
+End Structure

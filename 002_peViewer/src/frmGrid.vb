@@ -10,6 +10,10 @@ Public Class frmGrid
         grid.SelectionMode = DataGridViewSelectionMode.FullRowSelect
         grid.RowHeadersWidth = 75
         grid.RowHeadersVisible = False
+        Dim headers() As String = {"File", "Name", "Points", "", "", "Min", "Max", "Time Min", "Time Max"}
+        For i As Integer = 0 To grid.ColumnCount - 1
+            grid.Columns(i).HeaderText = headers(i)
+        Next
         ' The hidden columns map each row back to its rawData entry and channel.
         grid.Columns(RAW_INDEX_COLUMN).Visible = False
         grid.Columns(COLUMN_INDEX_COLUMN).Visible = False
@@ -160,15 +164,17 @@ Public Class frmGrid
     Function FindSelected() As Integer()
         Dim Count As Integer
         Dim i As Integer
+        ' A local array: inside the function, FindSelected(i) would call the function again.
+        Dim selected() As Integer
 
         ' Row 0 is never returned, because it holds the hidden time channel of the first file.
         ' When only row 0 is selected, the result is an empty array: ReDim to an upper bound of -1
         ' gives zero elements.
-        ReDim FindSelected(grid.SelectedRows.Count - 1)
+        ReDim selected(grid.SelectedRows.Count - 1)
         Dim zero As Boolean = False
         For i = 0 To grid.SelectedRows.Count - 1
-            FindSelected(i) = grid.SelectedRows(i).Index
-            If FindSelected(i) = 0 Then
+            selected(i) = grid.SelectedRows(i).Index
+            If selected(i) = 0 Then
                 zero = True
             End If
         Next
@@ -176,14 +182,15 @@ Public Class frmGrid
         ' zero of the selected rows is the header so it must be removed!
         Count = 0
         If zero = True Then
-            For i = 0 To UBound(FindSelected)
-                If FindSelected(i) <> 0 Then
-                    FindSelected(Count) = FindSelected(i)
+            For i = 0 To UBound(selected)
+                If selected(i) <> 0 Then
+                    selected(Count) = selected(i)
                     Count = Count + 1
                 End If
             Next
-            ReDim Preserve FindSelected(Count - 1)
+            ReDim Preserve selected(Count - 1)
         End If
+        FindSelected = selected
     End Function
 
     Private Sub menuDeleteRow_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles menuDeleteRow.Click

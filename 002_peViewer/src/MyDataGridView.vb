@@ -1,0 +1,3 @@
+Public Class MyDataGridView
+    Inherits DataGridView
+End Class
