@@ -57,8 +57,9 @@ Public Module Program
     End Sub
 
     Public Sub Start(ByVal port As Integer)
-        server = New UdpClient(New IPEndPoint(IPAddress.Loopback, port))
-        Dim t As New Thread(AddressOf serve)
+        Dim listener As New UdpClient(New IPEndPoint(IPAddress.Loopback, port))
+        server = listener
+        Dim t As New Thread(Sub() serve(listener))
         t.IsBackground = True
         t.Start()
     End Sub
@@ -92,7 +93,7 @@ Public Module Program
         Return 0
     End Function
 
-    Private Sub serve()
+    Private Sub serve(ByVal listener As UdpClient)
         Dim client As IPEndPoint = Nothing
         Dim request() As Byte
         Dim reply() As Byte
@@ -100,11 +101,11 @@ Public Module Program
 
         Do
             Try
-                request = server.Receive(client)
+                request = listener.Receive(client)
             Catch ex As ObjectDisposedException
                 Return
             Catch ex As SocketException
-                If server.Client Is Nothing Then
+                If listener.Client Is Nothing Then
                     Return
                 End If
                 Continue Do
@@ -121,7 +122,7 @@ Public Module Program
                 packet(2) = CByte(reply.Length And &HFF)
                 packet(3) = CByte(reply.Length \ 256)
                 Array.Copy(reply, 0, packet, 4, reply.Length)
-                server.Send(packet, packet.Length, client)
+                listener.Send(packet, packet.Length, client)
             End If
         Loop
     End Sub
