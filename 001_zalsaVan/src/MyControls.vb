@@ -65,17 +65,30 @@ Public Class MyFrameBox
     Inherits GroupBox
 End Class
 
+''' <summary>
+''' A grid of fixed size that shows values.
+''' </summary>
 Public Class simpleGrid
     Inherits DataGridView
+
+    Public Sub New()
+        AllowUserToAddRows = False
+    End Sub
+
 End Class
 
 ''' <summary>
-''' myEscKeyPressedFlag tells the CellEndEdit handlers that the edit was left with Esc.
+''' A table of fixed size whose cells are edited. myEscKeyPressedFlag tells the CellEndEdit
+''' handlers that the edit was left with Esc.
 ''' </summary>
 Public Class MyOtherDataGridView
     Inherits DataGridView
 
     Public myEscKeyPressedFlag As Boolean
+
+    Public Sub New()
+        AllowUserToAddRows = False
+    End Sub
 
     Protected Overrides Sub OnCellBeginEdit(ByVal e As DataGridViewCellCancelEventArgs)
         myEscKeyPressedFlag = False

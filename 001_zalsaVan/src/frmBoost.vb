@@ -355,7 +355,7 @@ Public Class frmBoost
             dataGrid(0, DATA_ROW_SPEED).Value = "Speed (km/h)"
             speedLabel(0).Text = "Min Speed (km/h)"
             speedLabel(1).Text = "Boost Compensation (%) at Min Speed"
-            speedLabel(2).Text = "Max Speed (km/r)"
+            speedLabel(2).Text = "Max Speed (km/h)"
             speedLabel(3).Text = "Boost Compensation (%) at Max Speed"
         End If
 
@@ -1801,7 +1801,7 @@ Public Class frmBoost
                 max = UBound(engineData.bcTpsArray)
             Case FRAME_INDEX_BOOST
                 If value < -3000 Then
-                    value = 3000
+                    value = -3000
                 End If
                 If value > 3000 Then
                     value = 3000

@@ -186,7 +186,7 @@ Public Class frmLoadEtc
                     If rtn Then
 
                         updateInfoText("Sending File")
-                        ReadBinaryFile()
+                        rtn = ReadBinaryFile()
                     End If
 
                 End If

@@ -603,7 +603,8 @@ Public Class frmRtp
         ' Set for scaling.
         LeftPanel.Location = New Point(0, 0)
         LeftPanel.Height = Me.ClientSize.Height
-        LeftPanel.Width = PANEL_EDGE
+        ' Qualified: the local panel_edge hides the constant here, as names ignore case.
+        LeftPanel.Width = frmRtp.PANEL_EDGE
 
         ' Setup dimensions for the 4 windows
         With graphData
@@ -740,8 +741,11 @@ Public Class frmRtp
                     graphData.yRaw(tmpIndex, 1, rowIndex) = graphData.yRaw(tmpIndex + 1, 1, rowIndex)
                     graphData.yRaw(tmpIndex, 2, rowIndex) = graphData.yRaw(tmpIndex + 1, 2, rowIndex)
                     graphData.yRaw(tmpIndex, 3, rowIndex) = graphData.yRaw(tmpIndex + 1, 3, rowIndex)
-                    graphData.timeCounter(tmpIndex) = graphData.timeCounter(tmpIndex + 1)
                 Next
+            Next
+            ' The time stamps move once a tick, like the samples.
+            For tmpIndex = 0 To maxDataLength - 1
+                graphData.timeCounter(tmpIndex) = graphData.timeCounter(tmpIndex + 1)
             Next
             index = maxDataLength
             graphData.timeCounter(index) = frmGlobal.realTimeData.timeCounter

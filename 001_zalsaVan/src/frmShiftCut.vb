@@ -1131,6 +1131,7 @@ Public Partial Class frmShiftCut
                 Case 0 'Blip Channel
 
                     If myData = 0 Then
+                        engineData.blipChannel = 0
                         For ii As Integer = 0 To UBound(engineData.digitalOutputType)
                             If engineData.digitalOutputType(ii) = DIGITAL_OUTPUT_TYPE_BLIP Then
                                 engineData.digitalOutputType(ii) = DIGITAL_OUTPUT_TYPE_OFF

@@ -29,6 +29,7 @@ Partial Class frmVdmData
         '
         'dataGrid
         '
+        Me.dataGrid.AllowUserToAddRows = False
         Me.dataGrid.ColumnHeadersHeightSizeMode = System.Windows.Forms.DataGridViewColumnHeadersHeightSizeMode.AutoSize
         Me.dataGrid.Location = New System.Drawing.Point(0, 0)
         Me.dataGrid.Name = "dataGrid"
