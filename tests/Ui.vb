@@ -91,6 +91,37 @@ Public Module Ui
         Return Nothing
     End Function
 
+    ''' <summary>Calls a control's protected On... method, as the user's mouse or keyboard would.</summary>
+    Public Sub Raise(ByVal target As Object, ByVal method As String, ByVal e As EventArgs)
+        target.GetType().GetMethod(method, BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, {e.GetType()}, Nothing).Invoke(target, {e})
+    End Sub
+
+    ''' <summary>
+    ''' Runs open, which shows a modal T; while it is shown, work gets it, then it is closed.
+    ''' </summary>
+    Public Sub WhileShown(Of T As Form)(ByVal open As Action, ByVal work As Action(Of T))
+        Dim failure As Exception = Nothing
+        Dim poll As New System.Windows.Forms.Timer With {.Interval = 50}
+        AddHandler poll.Tick, Sub()
+                                  Dim dialog As T = Application.OpenForms.OfType(Of T).FirstOrDefault()
+                                  If dialog IsNot Nothing AndAlso dialog.Visible Then
+                                      poll.Stop()
+                                      Try
+                                          work(dialog)
+                                      Catch ex As Exception
+                                          failure = ex
+                                      End Try
+                                      dialog.Close()
+                                  End If
+                              End Sub
+        poll.Start()
+        open()
+        poll.Stop()
+        If failure IsNot Nothing Then
+            ExceptionDispatchInfo.Capture(failure).Throw()
+        End If
+    End Sub
+
     ''' <summary>The menu item of the form's menu with this text.</summary>
     Public Function MenuItem(ByVal form As Form, ByVal text As String) As ToolStripMenuItem
         Dim items As New Stack(Of ToolStripItem)(form.MainMenuStrip.Items.Cast(Of ToolStripItem))

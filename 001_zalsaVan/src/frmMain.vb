@@ -84,7 +84,10 @@ Public Class frmMain
     End Sub
 
     Private Sub menuLoadEtc_Click(ByVal sender As Object, ByVal e As System.EventArgs)
-        ' A new dialog each time, so its Load stops the polling on every opening.
+        ' A new dialog each time, so its Load stops the polling on every opening. Its Load also
+        ' closes the other windows, but Mono ignores Close on windows a modal dialog has disabled,
+        ' so they are closed before it opens.
+        CloseAllWindows()
         Using dlg As New frmLoadEtc
             dlg.ShowDialog(Me)
         End Using

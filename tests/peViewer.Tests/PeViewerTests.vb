@@ -129,7 +129,7 @@ Public Class PeViewerTests
                    Try
                        Dim plot As frmPlot = openPlots().Single()
                        Dim right As Integer = plot.ClientSize.Width - 21
-                       GetType(Control).GetMethod("OnMouseDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(plot, {New MouseEventArgs(MouseButtons.Right, 1, right, 100, 0)})
+                       Ui.Raise(plot, "OnMouseDown", New MouseEventArgs(MouseButtons.Right, 1, right, 100, 0))
                        Assert.Equal("B:  t = 2 s   rpm = 3000", Ui.Find(Of Label)(plot, Function(l) l.Text.StartsWith("B")).Text)
                    Finally
                        closePlots()

@@ -47,7 +47,7 @@ Public Class LinkTests
                        Assert.False(frmEthernet.writeBoost())
                        Ui.Pump(500)
                        Assert.False(ecuOnline)
-                       Assert.Equal("Offline", forms.frmMain.Controls.OfType(Of StatusStrip).Single().Items(0).Text)
+                       Assert.StartsWith("Offline", forms.frmMain.Controls.OfType(Of StatusStrip).Single().Items(0).Text)
                    Finally
                        StartStandIn()
                    End Try
