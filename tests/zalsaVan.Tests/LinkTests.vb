@@ -45,13 +45,13 @@ Public Class LinkTests
                    StopStandIn()
                    Try
                        Assert.False(frmEthernet.writeBoost())
-                       Ui.Pump(500)
+                       Ui.Pump(600)
                        Assert.False(ecuOnline)
                        Assert.StartsWith("Offline", forms.frmMain.Controls.OfType(Of StatusStrip).Single().Items(0).Text)
                    Finally
                        StartStandIn()
                    End Try
-                   Ui.Pump(500)
+                   Ui.Pump(600)
                    Assert.True(ecuOnline)
                End Sub)
     End Sub

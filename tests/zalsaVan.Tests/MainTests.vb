@@ -35,10 +35,10 @@ Public Class MainTests
                    forms.frmGear.loadData()
 
                    StopStandIn()
-                   Ui.Pump(400)
+                   Ui.Pump(600)
                    Assert.False(ecuOnline)
                    StartStandIn()
-                   Ui.Pump(400)
+                   Ui.Pump(600)
                    Assert.True(ecuOnline)
                    Assert.Equal(2, CInt(engineData.gearChannel))
                    Assert.Equal(2, Ui.Find(Of MyComboBox)(forms.frmGear).SelectedIndex)

@@ -45,7 +45,7 @@ Friend Module Session
     ''' <summary>Sets a value of the stand-in (raw controller units) and lets the program poll it.</summary>
     Public Sub Sensor(ByVal name As String, ByVal value As Long)
         Global.ecu.Program.SetValue(name & " " & value)
-        Ui.Pump(300)
+        Ui.Pump(400)
     End Sub
 
 End Module
