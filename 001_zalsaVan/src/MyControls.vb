@@ -102,4 +102,14 @@ Public Class MyOtherDataGridView
         Return MyBase.ProcessCmdKey(msg, keyData)
     End Function
 
+    ''' <summary>
+    ''' A right click keeps the selection for the context menu; Mono's grid would otherwise select
+    ''' the cell under the mouse alone. The menu still opens.
+    ''' </summary>
+    Protected Overrides Sub OnMouseDown(ByVal e As MouseEventArgs)
+        If e.Button <> MouseButtons.Right Then
+            MyBase.OnMouseDown(e)
+        End If
+    End Sub
+
 End Class

@@ -323,6 +323,8 @@ Public Class frmBoost
             myLabel(state).Enabled = co
             myText(state).Enabled = co
         Next
+        ' Mono does not repaint a cell whose colour changed.
+        basicTab.Invalidate(True)
 
     End Sub
 
@@ -1911,6 +1913,8 @@ Public Class frmBoost
                 olGrid(lookupY1, lookupX2).Style.BackColor = color
                 olGrid(lookupY2, lookupX1).Style.BackColor = color
                 olGrid(lookupY2, lookupX2).Style.BackColor = color
+                ' Mono does not repaint a cell whose colour changed.
+                olGrid.Invalidate()
 
                 updateCursorDot()
                 Me.ResumeLayout()

@@ -71,7 +71,7 @@ Public Class frmGetHelp
     Private Sub webLabel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles webLabel.Click
         ' On .NET Framework, Process.Start with a URL goes through the shell and opens the default
         ' browser.
-        System.Diagnostics.Process.Start("http://www.vendor.example")
+        openLink("http://www.vendor.example")
     End Sub
 
     Private Sub emailLabel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles emailLabel.Click
@@ -83,7 +83,7 @@ Public Class frmGetHelp
             .Append("&body=my email body message")
         End With
 
-        System.Diagnostics.Process.Start(uriString.ToString)
+        openLink(uriString.ToString)
     End Sub
 
     Private Sub emailLabel_MouseHover(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles emailLabel.MouseHover
@@ -96,7 +96,19 @@ Public Class frmGetHelp
     End Sub
 
     Private Sub teamViewerLabel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles teamViewerLabel.Click
-        System.Diagnostics.Process.Start("http://898.tv/vendor-support")
+        openLink("http://898.tv/vendor-support")
+    End Sub
+
+    ''' <summary>
+    ''' Opens a link with the desktop's opener. Mono on Linux does not hand a link to it, so there
+    ''' the link goes to xdg-open.
+    ''' </summary>
+    Private Sub openLink(ByVal link As String)
+        Try
+            System.Diagnostics.Process.Start(link)
+        Catch ex As System.ComponentModel.Win32Exception
+            System.Diagnostics.Process.Start("xdg-open", """" & link & """")
+        End Try
     End Sub
 
     Private Sub teamViewerLabel_MouseHover(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles teamViewerLabel.MouseHover

@@ -122,13 +122,15 @@ Module frmGlobal
             saveWindow(u).height = 400
             saveWindow(u).windowState = FormWindowState.Normal
         Next
-        saveWindow(frmMainWindowNumber).top = 10
-        saveWindow(frmMainWindowNumber).left = 10
+        ' Low enough that Get Help, centred on the main window, keeps its title bar on the screen.
+        saveWindow(frmMainWindowNumber).top = 160
+        saveWindow(frmMainWindowNumber).left = 30
         saveWindow(frmMainWindowNumber).width = 600
         saveWindow(frmMainWindowNumber).height = 120
         saveWindow(frm3dGraphWindowNumber).width = 500
         saveWindow(frm3dGraphWindowNumber).height = 450
-        saveWindow(frmRtpWindowNumber).width = 850
+        ' Wide enough for the time ranges and "Include Grid" right of the fixed labels.
+        saveWindow(frmRtpWindowNumber).width = 950
         saveWindow(frmRtpWindowNumber).height = 450
 
     End Sub

@@ -330,9 +330,12 @@ Public Class frmRtp
         timeRange(1).Tag = 15
         timeRange(2).Tag = 30
         timeRange(3).Tag = 60
+        ' Mono keeps an AutoSize button at its first width, so each gets its real width here.
         For labelY = 0 To 3
             timeRange(labelY).Text = timeRange(labelY).Tag
+            timeRange(labelY).Size = timeRange(labelY).PreferredSize
         Next
+        gridCheckBox.Size = gridCheckBox.PreferredSize
         timeRange(1).Select()
 
         plotGridPen.DashStyle = Drawing2D.DashStyle.Dash

@@ -121,6 +121,24 @@ Public Class PeViewerTests
     End Sub
 
     <Fact>
+    Public Sub ARightClickKeepsTheRowsForThePlotCommand()
+        Ui.Run(Sub()
+                   open(dataFile("pv_right.csv", "time,rpm,tps,map|0,1,2,3|1,2,3,4"))
+                   selectChannels("pv_right.csv", "tps", "map")
+                   Dim row As DataGridViewRow = fileRows("pv_right.csv")(3)
+                   grid.FirstDisplayedScrollingRowIndex = row.Index
+                   Dim cell As System.Drawing.Rectangle = grid.GetCellDisplayRectangle(frmGlobal.NAME_COLUMN, row.Index, False)
+                   Ui.Raise(grid, "OnMouseDown", New MouseEventArgs(MouseButtons.Right, 1, cell.X + 5, cell.Y + 5, 0))
+                   plotCommand("Overlay Plot")
+                   Try
+                       Assert.Equal({"Overlay Plot: tps, map"}, openPlots().Select(Function(p) p.Text))
+                   Finally
+                       closePlots()
+                   End Try
+               End Sub)
+    End Sub
+
+    <Fact>
     Public Sub ACursorReadsTheValuesUnderIt()
         Ui.Run(Sub()
                    open(dataFile("pv_cursor.csv", "time,rpm|0,1000|1,2000|2,3000"))

@@ -141,6 +141,29 @@ Public Class BoostTests
     End Sub
 
     <Fact>
+    Public Sub ARightClickKeepsTheCellsForInterpolateByRow()
+        Ui.Run(Sub()
+                   boostWindow()
+                   reset()
+                   Dim grid As MyOtherDataGridView = table("Open Loop Duty Cycle (%)")
+                   typeInto(grid, 0, 0, "10")
+                   typeInto(grid, 4, 0, "50")
+                   grid.Focus()
+                   grid.ClearSelection()
+                   For col As Integer = 0 To 4
+                       grid(col, 0).Selected = True
+                   Next
+                   Dim cell As Rectangle = grid.GetCellDisplayRectangle(2, 0, False)
+                   Ui.Raise(grid, "OnMouseDown", New MouseEventArgs(MouseButtons.Right, 1, cell.X + 5, cell.Y + 5, 0))
+                   forms.frmBoost.gridMenuStrip.Items.Cast(Of ToolStripItem).First(Function(i) i.Text = "Interpolate by Row").PerformClick()
+
+                   engineData.bcOpenLoopSetPoint = New Int16(5, 5) {}
+                   frmEthernet.readEngineData()
+                   Assert.Equal({100S, 200S, 300S, 400S, 500S}, Enumerable.Range(0, 5).Select(Function(c) engineData.bcOpenLoopSetPoint(c, 0)))
+               End Sub)
+    End Sub
+
+    <Fact>
     Public Sub LiveValuesShowAndMarkTheDutyCells()
         Ui.Run(Sub()
                    boostWindow()

@@ -53,6 +53,20 @@ Public Class VdmRtpTests
     End Sub
 
     <Fact>
+    Public Sub TheTimeRangesAndIncludeGridLieInsideTheOpenedWindow()
+        Ui.Run(Sub()
+                   StartProgram()
+                   Menu("Real Time Plot")
+                   Dim boxes() As ButtonBase = forms.frmRtp.Controls.OfType(Of ButtonBase).ToArray()
+                   Assert.Equal(5, boxes.Length)
+                   For Each box As ButtonBase In boxes
+                       Assert.InRange(box.Right, 0, forms.frmRtp.ClientSize.Width)
+                   Next
+                   forms.frmRtp.Close()
+               End Sub)
+    End Sub
+
+    <Fact>
     Public Sub TheSetupDialogRefusesLimitsOutOfOrder()
         Ui.Run(Sub()
                    StartProgram()
