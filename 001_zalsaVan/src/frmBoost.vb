@@ -324,7 +324,9 @@ Public Class frmBoost
             myText(state).Enabled = co
         Next
         ' Mono does not repaint a cell whose colour changed.
-        basicTab.Invalidate(True)
+        For Each grid As MyOtherDataGridView In {olGrid, boostGrid, rpmGrid, clGrid, tpsGrid}
+            grid.Invalidate()
+        Next
 
     End Sub
 
