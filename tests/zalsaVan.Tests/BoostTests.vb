@@ -164,6 +164,27 @@ Public Class BoostTests
     End Sub
 
     <Fact>
+    Public Sub ColouredTablesRepaintAtOnce()
+        Ui.Run(Sub()
+                   boostWindow()
+                   reset()
+                   channelCombo().SelectedIndex = 1
+                   enableCheck().Checked = True
+                   Dim repainted As New List(Of String)
+                   AddHandler table("Open Loop Duty Cycle (%)").Invalidated, Sub() repainted.Add("duty")
+                   AddHandler table("Target Boost Table (psi)").Invalidated, Sub() repainted.Add("target")
+                   Sensor("rpm", 4500)
+                   Assert.Contains("duty", repainted)
+
+                   Dim closedLoop As CheckBox = Ui.Find(Of CheckBox)(forms.frmBoost, Function(c) c.Text = "Closed Loop Enable")
+                   closedLoop.Checked = True
+                   Assert.Contains("target", repainted)
+                   closedLoop.Checked = False
+                   enableCheck().Checked = False
+               End Sub)
+    End Sub
+
+    <Fact>
     Public Sub LiveValuesShowAndMarkTheDutyCells()
         Ui.Run(Sub()
                    boostWindow()
