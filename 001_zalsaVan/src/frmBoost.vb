@@ -1204,7 +1204,7 @@ Public Class frmBoost
             For row = selectedRowMin To selectedRowMax
                 For col = selectedColMin To selectedColMax
                     engineData.bcClosedLoopSetPoint(col, row) = PressureToEcuUnitsByte(Value)
-                    olGrid(col, row).Value = (EcuUnitsToPressureByte(engineData.bcClosedLoopSetPoint(col, row)).ToString("F1"))
+                    clGrid(col, row).Value = (EcuUnitsToPressureByte(engineData.bcClosedLoopSetPoint(col, row)).ToString("F1"))
                 Next col
             Next row
             UpdateText()
@@ -1686,7 +1686,7 @@ Public Class frmBoost
                 Try
                     Value = CType(boostGrid(0, e.RowIndex).Value, Single)
                 Catch
-                    Value = engineData.bcBoostArray(e.RowIndex)
+                    Value = EcuUnitsToPressure(engineData.bcBoostArray(e.RowIndex))
                 End Try
 
                 For row = selectedRowMin To selectedRowMax
@@ -1758,7 +1758,7 @@ Public Class frmBoost
             Try
                 Value = CType(tpsGrid(0, e.RowIndex).Value, Single)
             Catch
-                Value = engineData.bcTpsArray(e.RowIndex)
+                Value = EcuUnitsToPercent(engineData.bcTpsArray(e.RowIndex))
             End Try
 
             For row = selectedRowMin To selectedRowMax
@@ -2392,14 +2392,16 @@ Public Class frmBoost
             stringF.LineAlignment = StringAlignment.Center
             tabname = tabCtrl.TabPages(e.Index).Text
             tabBounds = New Rectangle(e.Bounds.Left, e.Bounds.Top, e.Bounds.Width, e.Bounds.Height)
-            If e.State = DrawItemState.Selected Then
+            If (e.State And DrawItemState.Selected) = DrawItemState.Selected Then
                 tabFont = New Font(tabCtrl.Font, FontStyle.Bold)
                 e.Graphics.DrawString(tabname, tabFont, Brushes.Black, CType(tabBounds, RectangleF), stringF)
             Else
                 tabFont = New Font(tabCtrl.Font, FontStyle.Regular)
                 e.Graphics.DrawString(tabname, tabFont, Brushes.Black, CType(tabBounds, RectangleF), stringF)
             End If
+            tabFont.Dispose()
         End If
+        stringF.Dispose()
     End Sub
 
 

@@ -359,8 +359,8 @@ Public Class frmLoadEtc
                         areaCode = &H7E
                         PageNum = PageNum + 16384
 
-                    ' Area 0 ends the loop. An unknown area also ends it, but the message only
-                    ' appears when the page is nonzero.
+                    ' Area 0 ends the loop. An unknown area also ends it, unsent and as a failure,
+                    ' but the message only appears when the page is nonzero.
                     Case 0
                         DoneFlag = True
                     Case Else
@@ -368,6 +368,7 @@ Public Class frmLoadEtc
                             frmMain.myMsgBox("unknown memory location: " & areaCode, myMsgBoxType.Critical)
                         End If
                         DoneFlag = True
+                        Exit Do
                 End Select
 
                 IOCmd(0) = LowByte(CUShort(PageNum))
@@ -422,6 +423,11 @@ Public Class frmLoadEtc
                 Else
                     ' The final record is still sent, but without the progress dot or the delay.
                     readFlag = sendEtcWriteFlash(IOCmd)
+                End If
+                ' A record the device did not take ends the update as a failure.
+                If Not readFlag Then
+                    rtnValue = 0
+                    Exit Do
                 End If
 
             Loop

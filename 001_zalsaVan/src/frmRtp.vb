@@ -509,6 +509,9 @@ Public Class frmRtp
                 graphData.xMax = maxDataLength
 
                 graphData.indexMax = maxDataLength
+                ' A shorter range keeps both indexes inside its positions.
+                If currentDataIndex > maxDataLength Then currentDataIndex = maxDataLength
+                If graphData.indexEnd > maxDataLength Then graphData.indexEnd = maxDataLength
 
                 ' Makes the next ticks write at currentDataIndex instead of shifting.
                 fillingBufferFlag = True
@@ -677,7 +680,7 @@ Public Class frmRtp
                 For rowLabel = 0 To 3
                     cursorALabel(channelIndex).Text = "A"
                     cursorBLabel(channelIndex).Text = "B"
-                    currentValueLabel(channelIndex).Text = plotIndex
+                    currentValueLabel(channelIndex).Text = ""
                     currentUnitLabel(channelIndex).Text = channelUnit(frmGlobal.rtpChannel(channelIndex))
                     setupButton(channelIndex).Location = New Point(1, label_top + 1)
                     channelCombo(channelIndex).Location = New Point(setupButton(channelIndex).Right + 1, label_top + 3)
@@ -725,6 +728,7 @@ Public Class frmRtp
             graphData.xData(index + 1, windowNumber), _
             graphData.yData(index + 1, windowNumber, lineNumber))
         Next
+        myLinePen.Dispose()
 
     End Sub
 
@@ -900,7 +904,7 @@ Public Class frmRtp
             End If
             If deltaIndex < 0 Then
                 If deltaTime > 0 Then
-                    deltaTime = 81.91875 - deltaTime
+                    deltaTime = deltaTime - 81.91875
                 End If
             End If
             timeLabel.Text = "Interval A->B: " + deltaTime.ToString("F2")
@@ -1227,6 +1231,7 @@ Public Class frmRtp
                 Debug.Print("dlg: Fail")
             End If
         End If
+        dlg.Dispose()
 
         If changeConfig = True Then
             startStop()

@@ -721,6 +721,8 @@ Public Partial Class frmShiftCut
                                 engineData.digitalInputType(myData - 1) = DIGITAL_INPUT_TYPE_UP_SHIFT
                                 engineData.shiftCutUpChannel = myData
                             Else
+                                ' The refused pick keeps the stored channel, so its input is claimed again.
+                                If engineData.shiftCutUpChannel > 0 Then engineData.digitalInputType(engineData.shiftCutUpChannel - 1) = DIGITAL_INPUT_TYPE_UP_SHIFT
                                 frmMain.myMsgBox("This input is already in use!", myMsgBoxType.Critical, False)
                             End If
                         Else
@@ -745,6 +747,7 @@ Public Partial Class frmShiftCut
                                 engineData.digitalInputType(myData - 1) = DIGITAL_INPUT_TYPE_DOWN_SHIFT
                                 engineData.shiftCutDownChannel = myData
                             Else
+                                If engineData.shiftCutDownChannel > 0 Then engineData.digitalInputType(engineData.shiftCutDownChannel - 1) = DIGITAL_INPUT_TYPE_DOWN_SHIFT
                                 frmMain.myMsgBox("This input is already in use!", myMsgBoxType.Critical, False)
                             End If
                         Else

@@ -163,14 +163,14 @@ Public Class frmVdmData
         ' If setup is done
         If setupFlag = False Then
             With dataGrid
-                ' Offline resets only column 1 to dashes; column 2 keeps whatever values it last
-                ' showed.
+                ' Offline resets column 1 to dashes and clears column 2.
                 If frmGlobal.ecuOnline = False Then
                     ' No Data is available
                     ' Initialize all but "Names" to blank
                     For rowNumber = 1 To .RowCount - 1
                         If .Item(0, rowNumber).Value <> "" Then
                             .Item(1, rowNumber).Value = "--"
+                            .Item(2, rowNumber).Value = ""
                         End If
                     Next
                 Else

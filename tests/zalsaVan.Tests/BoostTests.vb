@@ -83,6 +83,15 @@ Public Class BoostTests
                    typeInto(table("Boost (psi)"), 0, 5, "-5000")
                    Assert.Empty(Ui.messages)
                    Assert.Equal(-30000S, engineData.bcBoostArray(5))
+
+                   ' Text that is no number keeps the stored value.
+                   engineData.bcTpsArray = New Int16() {800, 500, 0}
+                   forms.frmBoost.UpdateText()
+                   typeInto(table("Boost (psi)"), 0, 0, "abc")
+                   typeInto(table("TPS (%)"), 0, 0, "abc")
+                   Assert.Empty(Ui.messages)
+                   Assert.Equal(200S, engineData.bcBoostArray(0))
+                   Assert.Equal(800S, engineData.bcTpsArray(0))
                End Sub)
     End Sub
 

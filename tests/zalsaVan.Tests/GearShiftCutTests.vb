@@ -95,6 +95,14 @@ Public Class GearShiftCutTests
                    general(0).SelectedIndex = 1
                    Assert.Equal({"This input is already in use!"}, Ui.messages)
                    Assert.Equal(0, CInt(engineData.shiftCutUpChannel))
+                   ' A refused pick keeps the channel set before it, and its input.
+                   general(0).SelectedIndex = 2
+                   general(0).SelectedIndex = 1
+                   general(1).SelectedIndex = 2
+                   Assert.Equal(3, Ui.messages.Count)
+                   Assert.Equal({2, 1}, {CInt(engineData.shiftCutUpChannel), CInt(engineData.shiftCutDownChannel)})
+                   Assert.Equal({DIGITAL_INPUT_TYPE_DOWN_SHIFT, DIGITAL_INPUT_TYPE_UP_SHIFT}, engineData.digitalInputType.Take(2))
+                   general(0).SelectedIndex = 0
 
                    Ui.messages.Clear()
                    engineData.digitalOutputType(4) = DIGITAL_OUTPUT_TYPE_BOOST_PWM

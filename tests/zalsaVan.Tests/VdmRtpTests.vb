@@ -95,16 +95,19 @@ Public Class VdmRtpTests
                    StartProgram()
                    Menu("Real Time Plot")
                    Dim rtp As frmRtp = forms.frmRtp
-                   Ui.Find(Of RadioButton)(rtp, Function(r) r.Text = "5").Checked = True
                    Ui.Find(Of Button)(rtp, Function(b) b.Text = "Start").PerformClick()
                    rtp.Timer1.Enabled = False
-                   ' 80 ticks of 0.1 s: the 51 samples of the 5 s range are filled, then scrolled.
-                   For tick As Integer = 0 To 79
+                   ' 180 ticks of 0.1 s: the 151 samples of the 15 s range are filled, then scrolled.
+                   For tick As Integer = 0 To 179
                        realTimeData.timeCounter = CUShort(tick * 80)
                        Ui.Raise(rtp.Timer1, "OnTick", EventArgs.Empty)
                    Next
                    ' Cursors A and B sit 10 samples apart.
                    Assert.Equal("Interval A->B: 1.00", Ui.Find(Of Label)(rtp, Function(l) l.Text.StartsWith("Interval")).Text)
+                   ' The 5 s range then draws its own 51 samples only.
+                   Ui.Find(Of RadioButton)(rtp, Function(r) r.Text = "5").Checked = True
+                   Ui.Raise(rtp.Timer1, "OnTick", EventArgs.Empty)
+                   Assert.Equal(50, CInt(privateField(privateField(rtp, "graphData"), "indexEnd")))
                    Ui.Find(Of Button)(rtp, Function(b) b.Text = "Stop").PerformClick()
                    Ui.Find(Of RadioButton)(rtp, Function(r) r.Text = "15").Checked = True
                    rtp.Close()
