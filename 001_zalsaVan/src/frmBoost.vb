@@ -371,7 +371,7 @@ Public Class frmBoost
     Private Sub SetupFrame()
         Dim height As Single
         Dim width As Single
-        Dim row, col, state As Integer
+        Dim row, col As Integer
         Dim i As Integer
         Dim offset As Integer
 
@@ -921,9 +921,7 @@ Public Class frmBoost
 
         Dim col, row As Integer
         Dim Value As Single
-        Dim w, z As Integer
-        Dim state As Integer
-        Dim co As Boolean
+        Dim w As Integer
 
         If Not setupFlag Then ' don't update if setting up
 
@@ -1134,9 +1132,6 @@ Public Class frmBoost
         Dim Value As Single
         Dim col, row As Integer
         Dim color As Color
-        Dim tvf As Single
-        Dim state As Boolean
-        Dim temp, w, v As Integer
         If Not setupFlag Then
 
             If engineData.bcEnable > 0 Then
@@ -1183,8 +1178,6 @@ Public Class frmBoost
         Dim Value As Single
         Dim col, row As Integer
         Dim color As Color
-        Dim state As Boolean
-        Dim temp, w, v As Integer
 
         If engineData.bcClosedLoopEnable > 0 Then
             color = gridColorB
@@ -1377,7 +1370,7 @@ Public Class frmBoost
     ''' </summary>
     Public Sub Smooth()
         Dim state As Boolean
-        Dim i, j As Integer
+        Dim j As Integer
         Select Case gridWithFocus
             Case NO_GRID
                 MsgBox("No grid")
@@ -1449,7 +1442,7 @@ Public Class frmBoost
     ''' </summary>
     Public Sub SmoothR()
         Dim state As Boolean
-        Dim i, j As Integer
+        Dim j As Integer
         Select Case gridWithFocus
             Case NO_GRID
                 MsgBox("No grid")
@@ -1491,7 +1484,7 @@ Public Class frmBoost
     ''' </summary>
     Public Sub SmoothC()
         Dim state As Boolean
-        Dim i, j As Integer
+        Dim j As Integer
         Select Case gridWithFocus
             Case NO_GRID
                 MsgBox("No grid")
@@ -1672,7 +1665,6 @@ Public Class frmBoost
         Dim row As Integer
         Dim color As Color
         Dim state As Boolean
-        Dim temp, w, v As Integer
 
         If Not setupFlag Then
             If engineData.bcEnable > 0 Then
@@ -1745,7 +1737,6 @@ Public Class frmBoost
         Dim row As Integer
         Dim state As Boolean
         Dim color As Color
-        Dim temp, w, v, k As Integer
         If engineData.bcEnable > 0 Then
             color = axisColorB
         Else
@@ -1894,13 +1885,6 @@ Public Class frmBoost
     ''' False marks them red. Nothing happens while offline or with boost control disabled.
     ''' </summary>
     Private Sub HighlightGrid(ByVal backGroundFlag As Boolean)
-        Dim row, col As Integer
-        Dim temp As Integer
-        Dim changed As Boolean
-        Dim tempByte As Byte
-        Dim r, c As Integer
-        Dim tc As Integer
-        Dim tolerance As Integer = 1
         Dim color As Color
         If ecuOnline Then
             If engineData.bcEnable > 0 Then
@@ -1924,11 +1908,8 @@ Public Class frmBoost
         End If
     End Sub
     Private Sub boostLookup()
-        Dim temp As Integer
         Dim i As Integer
         Dim high As Byte
-        Dim changed As Boolean
-        Dim tempByte As Byte
 
         ' The old four cells are repainted before the indices move. Otherwise a red mark would
         ' stay behind on the previous cells.
@@ -2062,7 +2043,6 @@ Public Class frmBoost
         Dim temp, tempStep, Max, Min As Single
         Dim tag As Integer
         Dim i As Integer
-        Dim state As Boolean
 
         tag = CType(CType(sender, Button).Tag, Integer)
 
@@ -2382,7 +2362,6 @@ Public Class frmBoost
         Dim tabCtrl As TabControl
 
         Dim tabFont As Font
-        Dim tabBack As Brush
         Dim stringF As StringFormat = New StringFormat()
         Dim tabname As String
         Dim tabBounds As Rectangle

@@ -253,7 +253,6 @@ Public Class frmLoadEtc
         Dim PageNum, intLen As Int32
         Dim IOCmd(100) As Byte
         Dim ReadData() As Byte
-        Dim byteArray(10) As Byte
         Dim PacketLength As UInt16
         Dim DoneFlag, GoodDataFlag, readFlag As Boolean
         Dim FileName As String
@@ -261,7 +260,6 @@ Public Class frmLoadEtc
         Dim lpCount As Byte = 0
         Dim rtnValue As Integer = 0
         Dim endPtr As Integer
-        Dim tempData(0) As Byte
         Dim loopCount As Integer
         Dim areaCode As Integer
 

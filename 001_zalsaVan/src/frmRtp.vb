@@ -568,29 +568,17 @@ Public Class frmRtp
     ''' the other plots share the rest of the height.
     ''' </summary>
     Private Sub MoveGrid()
-        Dim class_variable As Integer
-        Dim panel_height As Single
         Dim panel_top As Single
         Dim label_top As Single
         Dim panel_height4 As Single
         Dim panel_edge As Single
 
-        Dim plotLeft As Single
-        Dim plotTop As Single
-        Dim plotHeight As Single
-        Dim plotWidth As Single
         Dim setupLabelHeight As Integer
         Dim rowIndex As Integer
-        Dim rowIndex1 As Integer
         Dim channelIndex As Integer
-        Dim channelMenuWidth As Integer
-        Dim rowIndexLimit As Integer
-        Dim setupLabelSep As Integer
 
-        Dim graphTop As Single
         Dim graphHeight As Single
         Dim plotCount As Single
-        Dim totalHeight As Single
         Dim plotHeight2 As Single
 
         If setupFinishedFlag = False Then Exit Sub
@@ -834,8 +822,6 @@ Public Class frmRtp
     End Sub
 
     Private Sub updateCursors()
-        Dim index As Integer
-        Dim displayCursors As Boolean
         Dim deltaIndex As Long
         Dim deltaTime As Single
         Dim cursorAvalid As Boolean
@@ -914,7 +900,6 @@ Public Class frmRtp
     End Sub
 
     Private Sub DrawGraph(ByVal e As System.Drawing.Graphics)
-        Dim index As Integer
         Dim x_cursor As Single
         Dim y_cursor1 As Single
         Dim y_cursor2 As Single
@@ -923,7 +908,6 @@ Public Class frmRtp
         Dim columnIndex As Integer
         Dim channelIndex As Integer
         Dim y_grid As Single
-        Dim saveChannel As Integer
 
         If setupFinishedFlag = False Then Exit Sub
         SuspendLayout()
@@ -1201,7 +1185,6 @@ Public Class frmRtp
     ''' </summary>
     Private Sub setupbutton_click(ByVal sender As Object, ByVal e As System.EventArgs)
         Dim changeConfig As Boolean
-        Dim configIndex As Integer
         Dim dlg As frmRtpSetup
         changeConfig = False
         If startFlag Then

@@ -155,7 +155,6 @@ Public Class frmVdmData
     End Sub
 
     Public Sub updateForm()
-        Dim foreColor As Color = Color.Blue
         Dim rowNumber As Integer
         Dim tempStr As String
         Dim tempStr1, tempStr2 As String
