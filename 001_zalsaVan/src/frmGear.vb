@@ -91,7 +91,7 @@ Partial Public Class frmGear
         End If
     End Sub
 
-    Private Sub frmCanDevice_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Resize
+    Private Sub frmGear_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Resize
         moveForm()
     End Sub
 

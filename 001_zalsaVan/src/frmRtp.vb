@@ -198,7 +198,7 @@ Public Class frmRtp
         End If
     End Sub
 
-    Private Sub frmRealTimePlot1_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
+    Private Sub frmRtp_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
         DrawGraph(e.Graphics)
     End Sub
 

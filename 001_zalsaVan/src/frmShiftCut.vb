@@ -139,7 +139,7 @@ Public Partial Class frmShiftCut
 
     End Sub
 
-    Private Sub frmCanDevice_Resize(ByVal sender As Object, ByVal e As System.EventArgs) _
+    Private Sub frmShiftCut_Resize(ByVal sender As Object, ByVal e As System.EventArgs) _
                     Handles MyBase.Resize
         moveForm()
     End Sub

@@ -54,7 +54,7 @@ Public Class frmVdmData
         Dim rowNumber As Integer
         Dim columnNumber As Integer
 
-        System.Diagnostics.Debug.Print("frmData: setupForm")
+        System.Diagnostics.Debug.Print("frmVdmData: setupForm")
 
         With dataGrid
             .RowCount = 20
@@ -241,17 +241,17 @@ Public Class frmVdmData
 
     End Sub
 
-    Private Sub frmStage_Activated(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Activated
+    Private Sub frmVdmData_Activated(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Activated
         ' 100 is this window's windowNumber; Deactivate sets it back to 0.
         frmGlobal.windowWithFocus = 100
     End Sub
 
-    Private Sub frmStage_Deactivate(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Deactivate
+    Private Sub frmVdmData_Deactivate(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Deactivate
         ' forget which window has focus
         frmGlobal.windowWithFocus = 0
     End Sub
 
-    Private Sub frmStage_FormClosing(ByVal sender As System.Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles MyBase.FormClosing
+    Private Sub frmVdmData_FormClosing(ByVal sender As System.Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles MyBase.FormClosing
 
         ' set window state
         If e.CloseReason = CloseReason.UserClosing Then
@@ -316,14 +316,14 @@ Public Class frmVdmData
         End If
     End Sub
 
-    Private Sub frmData_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize
+    Private Sub frmVdmData_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize
         ' Resize also fires while InitializeComponent sets ClientSize, before setup is done.
         If setupFlag = False Then
             Call moveForm()
         End If
     End Sub
 
-    Private Sub frmData_ResizeEnd(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.ResizeEnd
+    Private Sub frmVdmData_ResizeEnd(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.ResizeEnd
         System.Diagnostics.Debug.Print(Me.Width & " " & Me.Height)
         ' ResizeEnd also fires when a move ends, so a dragged window saves its new position too.
         Call SaveFormPosition()

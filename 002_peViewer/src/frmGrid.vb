@@ -41,7 +41,7 @@ Public Class frmGrid
     Private Sub frmGrid_Deactivate(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Deactivate
         windowWithFocus = 0
     End Sub
-    Private Sub frmData_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub frmGrid_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         ' Only a close by the user marks the window as not open.
         If e.CloseReason = CloseReason.UserClosing Then
             saveWindow(windowNumber).open = False
