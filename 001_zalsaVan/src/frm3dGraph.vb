@@ -12,7 +12,7 @@ Public Class frm3dGraph
     Private axisBrush As New SolidBrush(Color.White)
 
     Public Sub New()
-        windowNumber = 96
+        windowNumber = frm3dGraphWindowNumber
         Me.Text = "3D Graph"
         Me.StartPosition = FormStartPosition.Manual
         Me.BackColor = Color.Black

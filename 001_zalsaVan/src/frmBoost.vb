@@ -176,9 +176,8 @@ Public Class frmBoost
     End Sub
 
     Private Sub frmActivated(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Activated
-        ' 99 matches windowNumber and marks this form as the active window for the rest of the
-        ' program.
-        windowWithFocus = 99
+        ' Marks this form as the active window for the rest of the program.
+        windowWithFocus = windowNumber
         gridWithFocus = NO_GRID
         ' Activation clears gridWithFocus, and the 3D graph is redrawn so it reflects any table
         ' change made here.

@@ -31,8 +31,7 @@ Partial Public Class frmGear
 
     Public Sub New()
         InitializeComponent()
-        ' Must stay equal to the value written to windowWithFocus in frmActivated; it also indexes
-        ' saveWindow.
+        ' Indexes saveWindow; frmActivated writes it to windowWithFocus.
         windowNumber = 97
         Text = "Setup Gear"
 
@@ -43,7 +42,7 @@ Partial Public Class frmGear
     End Sub
 
     Private Sub frmActivated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Activated
-        frmGlobal.windowWithFocus = 97
+        frmGlobal.windowWithFocus = windowNumber
     End Sub
 
     Private Sub frmDeactivate(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Deactivate

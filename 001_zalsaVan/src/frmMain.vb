@@ -16,7 +16,7 @@ Public Class frmMain
 
     Public Sub New()
 
-        windowNumber = 0
+        windowNumber = frmMainWindowNumber
         Me.Text = "zalsaVan " & versionString
         Me.StartPosition = FormStartPosition.Manual
         Me.Font = New Font("Arial", fontSize8, FontStyle.Regular)

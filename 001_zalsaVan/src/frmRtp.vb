@@ -122,7 +122,7 @@ Public Class frmRtp
 
         Me.Text = "Real Time Plot"
         ' Key into saveWindow. The same value is written to windowWithFocus in frmActivated.
-        Me.windowNumber = 101
+        Me.windowNumber = frmGlobal.frmRtpWindowNumber
 
         startFlag = False
         setupFinishedFlag = True
@@ -146,7 +146,7 @@ Public Class frmRtp
     End Sub
 
     Private Sub frmActivated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Activated
-        frmGlobal.windowWithFocus = 101
+        frmGlobal.windowWithFocus = windowNumber
     End Sub
 
     Private Sub frmDeactivate(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Deactivate

@@ -52,7 +52,7 @@ Public Partial Class frmShiftCut
 
         ' The Me.InitializeComponent call is required for Windows Forms designer support.
         Me.InitializeComponent()
-        ' 98 indexes this window's entry in saveWindow. It is also the value set into
+        ' Indexes this window's entry in saveWindow. It is also the value set into
         ' windowWithFocus on activation.
         windowNumber = 98
         Me.Text = "Shift Cut"
@@ -70,9 +70,9 @@ Public Partial Class frmShiftCut
     Private Sub frmActivated(ByVal sender As Object, ByVal e As System.EventArgs) _
                     Handles MyBase.Activated
 
-        ' Cleared to 0 on deactivate, so windowWithFocus holds 98 only while this window is
-        ' active.
-        frmGlobal.windowWithFocus = 98
+        ' Cleared to 0 on deactivate, so windowWithFocus holds windowNumber only while this
+        ' window is active.
+        frmGlobal.windowWithFocus = windowNumber
 
     End Sub
 

@@ -242,8 +242,8 @@ Public Class frmVdmData
     End Sub
 
     Private Sub frmVdmData_Activated(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Activated
-        ' 100 is this window's windowNumber; Deactivate sets it back to 0.
-        frmGlobal.windowWithFocus = 100
+        ' Deactivate sets it back to 0.
+        frmGlobal.windowWithFocus = windowNumber
     End Sub
 
     Private Sub frmVdmData_Deactivate(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Deactivate

@@ -32,11 +32,11 @@ Public Class frmGrid
         InitializeComponent()
 
         ' Add any initialization after the InitializeComponent() call.
-        windowNumber = 1
+        windowNumber = frmGridWindowNumber
         grid.AutoSize = False
     End Sub
     Private Sub frmGrid_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Activated
-        windowWithFocus = 1
+        windowWithFocus = windowNumber
     End Sub
     Private Sub frmGrid_Deactivate(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Deactivate
         windowWithFocus = 0
