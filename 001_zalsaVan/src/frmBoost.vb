@@ -637,7 +637,7 @@ Public Class frmBoost
             Next col
             ' Right-aligned with a 10 px margin. LabelToTextBoxOffset lines the box text up with
             ' its label.
-            .Location = New Point(frame(5).Width - .Width - 10, CInt(myChannelLabel.Top - LabelToTextBoxOffset))
+            .Location = New Point(frame(5).Width - .Width - 10, myChannelLabel.Top - LabelToTextBoxOffset)
             AddHandler .SelectedIndexChanged, AddressOf mychannelCombo_SelectedIndexChanged
         End With
 
@@ -659,7 +659,7 @@ Public Class frmBoost
             For col = 0 To UBound(filterTypeArray)
                 .Items.Add(filterTypeArray(col))
             Next col
-            .Location = New Point(frame(5).Width - .Width - 10, CInt(myFilterLabel.Top - LabelToTextBoxOffset))
+            .Location = New Point(frame(5).Width - .Width - 10, myFilterLabel.Top - LabelToTextBoxOffset)
             AddHandler .SelectedIndexChanged, AddressOf myFilterCombo_SelectedIndexChanged
         End With
 
@@ -692,7 +692,7 @@ Public Class frmBoost
                 .Width = 80
                 ' The Tag gives myText_LostFocus the index that chooses which setting to write.
                 .Tag = i
-                .Location = New Point(frame(5).Width - .Width - 10, CInt(myLabel(i).Top - LabelToTextBoxOffset))
+                .Location = New Point(frame(5).Width - .Width - 10, myLabel(i).Top - LabelToTextBoxOffset)
                 AddHandler .LostFocus, AddressOf myText_LostFocus
             End With
         Next
@@ -1004,8 +1004,7 @@ Public Class frmBoost
         Else
             gain = 1.0 / 10.0
         End If
-        Dim temp As Single = x * gain
-        ecuUnitsToBcControlGain = temp
+        ecuUnitsToBcControlGain = x * gain
     End Function
     ''' <summary>
     ''' Inverse of ecuUnitsToBcControlGain. The Single to Int16 assignment rounds, so 2.5 %/psi
@@ -1018,8 +1017,7 @@ Public Class frmBoost
         Else
             gain = 10.0
         End If
-        Dim temp As Int16 = x * gain
-        bcControlGainToEcuUnits = temp
+        bcControlGainToEcuUnits = x * gain
 
     End Function
 
@@ -2047,8 +2045,8 @@ Public Class frmBoost
 
         ' Max is read from the box labelled Min and Min from the box labelled Max. The test below
         ' passes only when the Min box is strictly below the Max box.
-        Max = Convert.ToSingle(afText(1).SingleValue)
-        Min = Convert.ToSingle(afText(0).SingleValue)
+        Max = afText(1).SingleValue
+        Min = afText(0).SingleValue
 
         If Max < Min Then
             i = 5
@@ -2294,7 +2292,7 @@ Public Class frmBoost
         Dim changed As Boolean = False
 
         If Not setupFlag Then
-            value = CType(myText(tag).myValue, Single)
+            value = myText(tag).myValue
             Select Case tag
                 Case INDEX_MAX_DUTY
                     ivalue = PwmToEcuUnits(value)
@@ -2389,7 +2387,6 @@ Public Class frmBoost
     ''' </summary>
     Public Function PressureToEcuUnitsByte(ByVal pressure As Single) As Byte
         Dim temp As Single
-        Dim value As Short
         If engineData.systemPressureType = 1 Then
             temp = kpa2psi(pressure)
         Else
@@ -2402,8 +2399,7 @@ Public Class frmBoost
         If temp < 0 Then
             temp = 0
         End If
-        value = CInt(temp * 5)
-        PressureToEcuUnitsByte = CByte(value)
+        PressureToEcuUnitsByte = CByte(temp * 5)
     End Function
     ''' <summary>
     ''' Inverse of PressureToEcuUnitsByte. In psi mode a raw 50 shows as 10.0.
@@ -2483,7 +2479,7 @@ Public Class frmBoost
         Dim changed As Boolean = False
         If Not setupFlag Then
             tag = CType(CType(sender, MyTextBox).Tag, Integer)
-            value = Convert.ToSingle(speedText(tag).SingleValue)
+            value = speedText(tag).SingleValue
             Select Case tag
                 Case SPEED_INDEX_MAX_C
                     ivalue = PercentToEcuUnits(value)

@@ -55,7 +55,7 @@ Partial Public Class frmGear
         If e.CloseReason = CloseReason.UserClosing Then
             frmGlobal.saveWindow(windowNumber).open = False
         End If
-        frmGlobal.saveWindow(windowNumber).windowState = CInt(WindowState)
+        frmGlobal.saveWindow(windowNumber).windowState = WindowState
         ' When overrideDisposeFlag is set, the close is cancelled and the form is hidden, so the
         ' same instance is reused.
         If frmGlobal.overrideDisposeFlag Then
@@ -72,9 +72,9 @@ Partial Public Class frmGear
         If WindowState = FormWindowState.Normal Then
             Top = frmGlobal.saveWindow(windowNumber).top
             Left = frmGlobal.saveWindow(windowNumber).left
-            ClientSize = CType(New System.Drawing.Point(425, 400), System.Drawing.Size)
+            ClientSize = New System.Drawing.Size(425, 400)
         End If
-        WindowState = CType(frmGlobal.saveWindow(windowNumber).windowState, FormWindowState)
+        WindowState = frmGlobal.saveWindow(windowNumber).windowState
         Visible = True
 
         moveForm()
@@ -351,18 +351,14 @@ Partial Public Class frmGear
     ''' OverflowException.
     ''' </summary>
     Private Function gearVoltsToEcuUnits(ByVal x As Single) As Byte
-        Dim temp As Single
-        temp = (x / 5) * 255
-        Return CByte(temp)
+        Return CByte((x / 5) * 255)
     End Function
 
     ''' <summary>
     ''' Inverse of gearVoltsToEcuUnits; one unit is about 0.0196 V, so 128 shows as 2.51 V.
     ''' </summary>
     Private Function ecuUnitsToGearVolts(ByVal x As Byte) As Single
-        Dim temp As Single
-        temp = (x / 255) * 5
-        Return temp
+        Return (x / 255) * 5
     End Function
 
     Private Sub channelComboSelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)

@@ -253,7 +253,6 @@ Public Class frmLoadEtc
         Dim PageNum, intLen As Int32
         Dim IOCmd(100) As Byte
         Dim ReadData() As Byte
-        Dim PacketLength As UInt16
         Dim DoneFlag, GoodDataFlag, readFlag As Boolean
         Dim FileName As String
         Dim BinFile As System.IO.FileInfo
@@ -394,8 +393,6 @@ Public Class frmLoadEtc
                 ' intLen 10 move it to 126.
                 endPtr = endPtr + loopCount
 
-                PacketLength = CUShort(loopCount)
-
                 ' A zero length is the only way rtnValue becomes -1. Any other exit returns False
                 ' and reports the last address and length.
                 If intLen = 0 Then
@@ -415,7 +412,6 @@ Public Class frmLoadEtc
 
                     Application.DoEvents()
 
-                    PacketLength = CUShort(loopCount)
                     readFlag = sendEtcWriteFlash(IOCmd)
                     frmMain.Delay1(1)
                 Else

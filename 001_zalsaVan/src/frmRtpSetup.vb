@@ -87,7 +87,7 @@ Public Class frmRtpSetup
     Private Sub myText_lostFocus(ByVal sender As Object, ByVal e As EventArgs)
         ' Tag holds the loop index set at load: 0 is the max box, 1 is the min box.
         Dim textIndex As Object = CType(sender, MyTextBox).Tag
-        Dim newValue As Single = Convert.ToSingle(myText(CInt(textIndex)).SingleValue)
+        Dim newValue As Single = myText(CInt(textIndex)).SingleValue
         Select Case textIndex
             ' The comparisons are strict, so a max equal to min, or a min equal to max, is
             ' rejected.

@@ -260,7 +260,7 @@ Public Class frmVdmData
             frmGlobal.saveWindow(windowNumber).open = False
         End If
 
-        frmGlobal.saveWindow(windowNumber).windowState = CType(Me.WindowState, Int32)
+        frmGlobal.saveWindow(windowNumber).windowState = Me.WindowState
 
         ' With overrideDisposeFlag set, the form is hidden instead of disposed, so the same
         ' instance can be shown again through setupWindow.
