@@ -1366,7 +1366,6 @@ Public Class frmBoost
     ''' grids always get one linear pass along the axis.
     ''' </summary>
     Public Sub Smooth()
-        Dim state As Boolean
         Dim j As Integer
         Select Case gridWithFocus
             Case NO_GRID
@@ -1392,7 +1391,7 @@ Public Class frmBoost
                 End If
                 ' Interpolation writes only engineData. UpdateText afterwards reloads the grids
                 ' from it.
-                state = frmEthernet.writeBoost()
+                frmEthernet.writeBoost()
                 UpdateText()
 
             Case CLOSED_LOOP_GRID
@@ -1412,22 +1411,22 @@ Public Class frmBoost
                         Next j
                     End If
                 End If
-                state = frmEthernet.writeBoost()
+                frmEthernet.writeBoost()
                 UpdateText()
             Case BOOST_GRID
                 FindMaxMinSelectedRegionBoost()
                 SmoothBoost(selectedRowMin, selectedRowMax)
-                state = frmEthernet.writeBoost()
+                frmEthernet.writeBoost()
                 UpdateText()
             Case RPM_GRID
                 FindMaxMinSelectedRegionRpm()
                 SmoothRpm(selectedColMin, selectedColMax)
-                state = frmEthernet.writeBoost()
+                frmEthernet.writeBoost()
                 UpdateText()
             Case TPS_GRID
                 FindMaxMinSelectedRegionTps()
                 SmoothTps(selectedRowMin, selectedRowMax)
-                state = frmEthernet.writeBoost()
+                frmEthernet.writeBoost()
                 UpdateText()
             Case Else
                 MsgBox("Unknown ")
@@ -1438,7 +1437,6 @@ Public Class frmBoost
     ''' Each selected row is interpolated on its own between its first and last selected cells.
     ''' </summary>
     Public Sub SmoothR()
-        Dim state As Boolean
         Dim j As Integer
         Select Case gridWithFocus
             Case NO_GRID
@@ -1448,29 +1446,29 @@ Public Class frmBoost
                 For j = selectedRowMin To selectedRowMax
                     SmoothRowOpenLoop(j, selectedColMin, selectedColMax)
                 Next j
-                state = frmEthernet.writeBoost()
+                frmEthernet.writeBoost()
                 UpdateText()
             Case CLOSED_LOOP_GRID
                 FindMaxMinSelectedRegionClosedLoop()
                 For j = selectedRowMin To selectedRowMax
                     SmoothRowClosedLoop(j, selectedColMin, selectedColMax)
                 Next j
-                state = frmEthernet.writeBoost()
+                frmEthernet.writeBoost()
                 UpdateText()
             Case BOOST_GRID
                 FindMaxMinSelectedRegionBoost()
                 SmoothBoost(selectedRowMin, selectedRowMax)
-                state = frmEthernet.writeBoost()
+                frmEthernet.writeBoost()
                 UpdateText()
             Case RPM_GRID
                 FindMaxMinSelectedRegionRpm()
                 SmoothRpm(selectedColMin, selectedColMax)
-                state = frmEthernet.writeBoost()
+                frmEthernet.writeBoost()
                 UpdateText()
             Case TPS_GRID
                 FindMaxMinSelectedRegionTps()
                 SmoothTps(selectedRowMin, selectedRowMax)
-                state = frmEthernet.writeBoost()
+                frmEthernet.writeBoost()
                 UpdateText()
             Case Else
                 MsgBox("Unknown ")
@@ -1480,7 +1478,6 @@ Public Class frmBoost
     ''' Each selected column is interpolated on its own between its top and bottom selected cells.
     ''' </summary>
     Public Sub SmoothC()
-        Dim state As Boolean
         Dim j As Integer
         Select Case gridWithFocus
             Case NO_GRID
@@ -1490,29 +1487,29 @@ Public Class frmBoost
                 For j = selectedColMin To selectedColMax
                     SmoothColOpenLoop(j, selectedRowMin, selectedRowMax)
                 Next j
-                state = frmEthernet.writeBoost()
+                frmEthernet.writeBoost()
                 UpdateText()
             Case CLOSED_LOOP_GRID
                 FindMaxMinSelectedRegionClosedLoop()
                 For j = selectedColMin To selectedColMax
                     SmoothColClosedLoop(j, selectedRowMin, selectedRowMax)
                 Next j
-                state = frmEthernet.writeBoost()
+                frmEthernet.writeBoost()
                 UpdateText()
             Case BOOST_GRID
                 FindMaxMinSelectedRegionBoost()
                 SmoothBoost(selectedRowMin, selectedRowMax)
-                state = frmEthernet.writeBoost()
+                frmEthernet.writeBoost()
                 UpdateText()
             Case RPM_GRID
                 FindMaxMinSelectedRegionRpm()
                 SmoothRpm(selectedColMin, selectedColMax)
-                state = frmEthernet.writeBoost()
+                frmEthernet.writeBoost()
                 UpdateText()
             Case TPS_GRID
                 FindMaxMinSelectedRegionTps()
                 SmoothTps(selectedRowMin, selectedRowMax)
-                state = frmEthernet.writeBoost()
+                frmEthernet.writeBoost()
                 UpdateText()
             Case Else
                 MsgBox("Unknown ")
@@ -1661,7 +1658,6 @@ Public Class frmBoost
         Dim Value As Single
         Dim row As Integer
         Dim color As Color
-        Dim state As Boolean
 
         If Not setupFlag Then
             If engineData.bcEnable > 0 Then
@@ -1684,7 +1680,7 @@ Public Class frmBoost
                 Next row
 
                 UpdateText()
-                state = frmEthernet.writeBoost()
+                frmEthernet.writeBoost()
             End If
 
         End If
@@ -1697,7 +1693,6 @@ Public Class frmBoost
     Private Sub rpmGrid_CellEndEdit(ByVal sender As System.Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles rpmGrid.CellEndEdit
         Dim Value As Single
         Dim color As Color
-        Dim state As Boolean
         Dim col As Integer
 
         If engineData.bcEnable > 0 Then
@@ -1721,7 +1716,7 @@ Public Class frmBoost
             Next col
 
             UpdateText()
-            state = frmEthernet.writeBoost()
+            frmEthernet.writeBoost()
         End If
 
     End Sub
@@ -1732,7 +1727,6 @@ Public Class frmBoost
     Private Sub tpsGrid_CellEndEdit(ByVal sender As System.Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles tpsGrid.CellEndEdit
         Dim Value As Single
         Dim row As Integer
-        Dim state As Boolean
         Dim color As Color
         If engineData.bcEnable > 0 Then
             color = axisColorB
@@ -1755,7 +1749,7 @@ Public Class frmBoost
             Next row
 
             UpdateText()
-            state = frmEthernet.writeBoost()
+            frmEthernet.writeBoost()
         End If
 
     End Sub

@@ -570,7 +570,6 @@ Public Class frmRtp
     Private Sub MoveGrid()
         Dim panel_top As Single
         Dim label_top As Single
-        Dim panel_height4 As Single
         Dim panel_edge As Single
 
         Dim setupLabelHeight As Integer
@@ -579,7 +578,7 @@ Public Class frmRtp
 
         Dim graphHeight As Single
         Dim plotCount As Single
-        Dim plotHeight2 As Single
+        Dim plotHeight As Single
 
         If setupFinishedFlag = False Then Exit Sub
 
@@ -604,7 +603,6 @@ Public Class frmRtp
         With graphData
             panel_top = LeftPanel.Top
             panel_edge = LeftPanel.Left + LeftPanel.Width
-            panel_height4 = (LeftPanel.Height - 40) / 4
             plotCount = 0
             For rowIndex = 0 To 12 Step 4
                 If frmGlobal.rtpChannel(rowIndex) = 0 Then
@@ -616,16 +614,16 @@ Public Class frmRtp
 
             ' plotCount counts collapsed plots. With a client height of 440, graphHeight is 400,
             ' and one collapsed plot gives (400 - 30) / 3 = 123.3 per plot. When all four are
-            ' collapsed no case matches, but plotHeight2 is then not used.
+            ' collapsed no case matches, but plotHeight is then not used.
             Select Case plotCount
                 Case 0
-                    plotHeight2 = graphHeight / 4
+                    plotHeight = graphHeight / 4
                 Case 1
-                    plotHeight2 = (graphHeight - setupLabelHeight) / 3
+                    plotHeight = (graphHeight - setupLabelHeight) / 3
                 Case 2
-                    plotHeight2 = (graphHeight - setupLabelHeight * 2) / 2
+                    plotHeight = (graphHeight - setupLabelHeight * 2) / 2
                 Case 3
-                    plotHeight2 = graphHeight - setupLabelHeight * 3
+                    plotHeight = graphHeight - setupLabelHeight * 3
 
             End Select
 
@@ -637,7 +635,7 @@ Public Class frmRtp
                     .windowHeight(channelIndex) = setupLabelHeight
                 Else
                     ' windowHeight is Integer, so the Single height is rounded here.
-                    .windowHeight(channelIndex) = plotHeight2
+                    .windowHeight(channelIndex) = plotHeight
                 End If
                 If channelIndex = 0 Then
                     .windowTop(channelIndex) = 35 + panel_top
@@ -1193,15 +1191,14 @@ Public Class frmRtp
         End If
 
         Dim channelIndex As Integer = DirectCast(sender, Button).Tag
-        Dim configIndex1 As Integer = frmGlobal.rtpChannel(channelIndex)
+        Dim configIndex As Integer = frmGlobal.rtpChannel(channelIndex)
 
         Dim myData As rtpDataType
         myData.max = frmGlobal.rtpMax(channelIndex)
         myData.min = frmGlobal.rtpMin(channelIndex)
-        myData.name = frmGlobal.rtpItemArray(configIndex1)
-        myData.formatStr = channelFormat(configIndex1)
-        myData.unitStr = channelUnit(configIndex1)
-        Dim title As String = frmGlobal.rtpItemArray(configIndex1)
+        myData.name = frmGlobal.rtpItemArray(configIndex)
+        myData.formatStr = channelFormat(configIndex)
+        myData.unitStr = channelUnit(configIndex)
         dlg = New frmRtpSetup(myData)
         If setupFinishedFlag = True Then
             dlg.ShowDialog(Me)
