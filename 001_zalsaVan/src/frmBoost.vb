@@ -884,7 +884,7 @@ Public Class frmBoost
             .Width = dataGrid.Width
             .Height = ClientSize.Height - dataGrid.Bottom - 20
         End With
-        upDataInfoText()
+        updateInfoText()
         infoText.Visible = False
         updateUnits()
         setupEnables()
@@ -903,7 +903,7 @@ Public Class frmBoost
             frame(0).Text = "Open Loop Duty Cycle (%)"
         End If
     End Sub
-    Private Sub upDataInfoText()
+    Private Sub updateInfoText()
         Dim LFstring As String
 
         LFstring = vbCrLf & "Configure PWM Frequency In: " & vbCrLf & "  - Tuning" & vbCrLf _
@@ -1121,11 +1121,11 @@ Public Class frmBoost
     ''' The selection rectangle is captured before editing starts, because the end-of-edit handler
     ''' writes the entered value to every cell in it.
     ''' </summary>
-    Private Sub Grid_CellBeginEdit(ByVal sender As System.Object, ByVal e As System.Windows.Forms.DataGridViewCellCancelEventArgs) Handles olGrid.CellBeginEdit
+    Private Sub olGrid_CellBeginEdit(ByVal sender As System.Object, ByVal e As System.Windows.Forms.DataGridViewCellCancelEventArgs) Handles olGrid.CellBeginEdit
         olGrid(e.ColumnIndex, e.RowIndex).Style.BackColor = Color.White
         FindMaxMinSelectedRegionOpenLoop()
     End Sub
-    Private Sub Grid_CellEndEdit(ByVal sender As System.Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles olGrid.CellEndEdit
+    Private Sub olGrid_CellEndEdit(ByVal sender As System.Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles olGrid.CellEndEdit
         Dim Value As Single
         Dim col, row As Integer
         Dim color As Color
@@ -2020,7 +2020,7 @@ Public Class frmBoost
         End If
 
     End Sub
-    Private Sub Grid_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles olGrid.Paint
+    Private Sub olGrid_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles olGrid.Paint
         If ecuOnline Then
 
         End If

@@ -226,12 +226,12 @@ Partial Public Class frmGear
         maxVolt(9).Enabled = b
 
         Dim j As Integer
-        Dim q As Byte
+        Dim mask As Byte
         ' gearEnable(1) bit j belongs to gear j+1, so bit 7 (value 128) is 8th gear and still fits
         ' in a Byte.
         For j = 0 To 7
-            q = 2 ^ j
-            If (frmGlobal.engineData.gearEnable(1) And q) Then
+            mask = 2 ^ j
+            If (frmGlobal.engineData.gearEnable(1) And mask) Then
                 If frmGlobal.engineData.gearChannel > 0 Then
                     b = True
                 Else
@@ -283,10 +283,10 @@ Partial Public Class frmGear
         End If
 
         Dim j As Integer
-        Dim q As Byte
+        Dim mask As Byte
         For j = 0 To 7
-            q = 2 ^ j
-            If (frmGlobal.engineData.gearEnable(1) And q) Then
+            mask = 2 ^ j
+            If (frmGlobal.engineData.gearEnable(1) And mask) Then
                 gearCheck(j + 1).Checked = True
             Else
                 gearCheck(j + 1).Checked = False

@@ -214,21 +214,21 @@ Public Class frmLoadEtc
     ''' </summary>
     Private Function waitForResponse(ByVal counter As Byte, Optional ByVal maxDelay As Integer = 10) As Boolean
 
-        Dim flag As Boolean
-        Dim flag2 As Boolean
+        Dim doneFlag As Boolean
+        Dim answeredFlag As Boolean
 
-        flag = False
-        flag2 = False
+        doneFlag = False
+        answeredFlag = False
 
         Dim i As Integer = 0
 
-        While flag = False
+        While doneFlag = False
 
             Call sendEtcCommand(106)
 
             If realTimeData.etcStatusCounter <> counter Then
-                flag = True
-                flag2 = True
+                doneFlag = True
+                answeredFlag = True
             Else
                 i += 1
 
@@ -236,16 +236,16 @@ Public Class frmLoadEtc
                     frmMain.Delay(10)
 
                 Else
-                    flag = True
+                    doneFlag = True
 
                 End If
             End If
 
         End While
 
-        Debug.Print("WaitForResponse " & flag2 & " " & flag & " " & i)
+        Debug.Print("WaitForResponse " & answeredFlag & " " & doneFlag & " " & i)
 
-        Return flag2
+        Return answeredFlag
     End Function
 
     Public Function ReadBinaryFile() As Boolean
