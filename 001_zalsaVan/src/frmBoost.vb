@@ -350,16 +350,16 @@ Public Class frmBoost
         End If
         If engineData.systemDistanceType = 0 Then
             dataGrid(0, DATA_ROW_SPEED).Value = "Speed (mph)"
-            speedLabel(0).Text = "Min Speed (mph)"
-            speedLabel(1).Text = "Boost Compensation (%) at Min Speed"
-            speedLabel(2).Text = "Max Speed (mph)"
-            speedLabel(3).Text = "Boost Compensation (%) at Max Speed"
+            speedLabel(SPEED_INDEX_MIN_S).Text = "Min Speed (mph)"
+            speedLabel(SPEED_INDEX_MIN_C).Text = "Boost Compensation (%) at Min Speed"
+            speedLabel(SPEED_INDEX_MAX_S).Text = "Max Speed (mph)"
+            speedLabel(SPEED_INDEX_MAX_C).Text = "Boost Compensation (%) at Max Speed"
         Else
             dataGrid(0, DATA_ROW_SPEED).Value = "Speed (km/h)"
-            speedLabel(0).Text = "Min Speed (km/h)"
-            speedLabel(1).Text = "Boost Compensation (%) at Min Speed"
-            speedLabel(2).Text = "Max Speed (km/h)"
-            speedLabel(3).Text = "Boost Compensation (%) at Max Speed"
+            speedLabel(SPEED_INDEX_MIN_S).Text = "Min Speed (km/h)"
+            speedLabel(SPEED_INDEX_MIN_C).Text = "Boost Compensation (%) at Min Speed"
+            speedLabel(SPEED_INDEX_MAX_S).Text = "Max Speed (km/h)"
+            speedLabel(SPEED_INDEX_MAX_C).Text = "Boost Compensation (%) at Max Speed"
         End If
 
     End Sub
@@ -454,7 +454,7 @@ Public Class frmBoost
 
         '******* olGrid Grid *******
         olGrid = New MyOtherDataGridView
-        frame(0).Controls.Add(olGrid)
+        frame(FRAME_INDEX_OL).Controls.Add(olGrid)
         With olGrid
             .RowCount = 6
             .ColumnCount = 6
@@ -477,7 +477,7 @@ Public Class frmBoost
 
         '******* clGrid Grid *******
         clGrid = New MyOtherDataGridView
-        frame(4).Controls.Add(clGrid)
+        frame(FRAME_INDEX_CL).Controls.Add(clGrid)
         With clGrid
             .RowCount = 3
             .ColumnCount = 6
@@ -499,7 +499,7 @@ Public Class frmBoost
 
         '******* Boost Grid *******
         boostGrid = New MyOtherDataGridView
-        frame(1).Controls.Add(boostGrid)
+        frame(FRAME_INDEX_BOOST).Controls.Add(boostGrid)
         With boostGrid
             .RowCount = 6
             .ColumnCount = 1
@@ -521,7 +521,7 @@ Public Class frmBoost
 
         '******* rpmGrid Grid *******
         rpmGrid = New MyOtherDataGridView
-        frame(2).Controls.Add(rpmGrid)
+        frame(FRAME_INDEX_RPM).Controls.Add(rpmGrid)
         With rpmGrid
             .RowCount = 1
             .ColumnCount = 6
@@ -543,7 +543,7 @@ Public Class frmBoost
 
         '******* TPS Grid *******
         tpsGrid = New MyOtherDataGridView
-        frame(3).Controls.Add(tpsGrid)
+        frame(FRAME_INDEX_TPS).Controls.Add(tpsGrid)
         With tpsGrid
             .RowCount = 3
             .ColumnCount = 1
@@ -575,30 +575,30 @@ Public Class frmBoost
 
 
         ' Grid Frames
-        frame(2).Text = "RPM"
-        frame(3).Text = "TPS (%)"
-        frame(1).Location = New Point(10, 10)
-        frame(0).Size = New Point(olGrid.Width + 25, olGrid.Bottom + 10)
-        frame(1).Size = New Point(100, frame(0).Height)
-        frame(0).Location = New Point(frame(1).Right + 10, 10)
+        frame(FRAME_INDEX_RPM).Text = "RPM"
+        frame(FRAME_INDEX_TPS).Text = "TPS (%)"
+        frame(FRAME_INDEX_BOOST).Location = New Point(10, 10)
+        frame(FRAME_INDEX_OL).Size = New Point(olGrid.Width + 25, olGrid.Bottom + 10)
+        frame(FRAME_INDEX_BOOST).Size = New Point(100, frame(FRAME_INDEX_OL).Height)
+        frame(FRAME_INDEX_OL).Location = New Point(frame(FRAME_INDEX_BOOST).Right + 10, 10)
 
-        frame(4).Location = New Point(frame(0).Left, frame(0).Bottom + 10)
+        frame(FRAME_INDEX_CL).Location = New Point(frame(FRAME_INDEX_OL).Left, frame(FRAME_INDEX_OL).Bottom + 10)
         ' height here still holds the row height last read in the TPS grid block. Moving that
         ' block or reusing the variable changes the sizes of frames 4 and 2.
-        frame(4).Size = New Point(frame(0).Width, CInt(height + 80))
-        frame(2).Location = New Point(frame(4).Left, frame(4).Bottom + 10)
-        frame(2).Size = New Point(frame(4).Width, CInt(height + 40))
-        frame(3).Location = New Point(frame(1).Left, frame(1).Bottom + 10)
-        frame(3).Size = New Point(frame(1).Width, frame(4).Height)
+        frame(FRAME_INDEX_CL).Size = New Point(frame(FRAME_INDEX_OL).Width, CInt(height + 80))
+        frame(FRAME_INDEX_RPM).Location = New Point(frame(FRAME_INDEX_CL).Left, frame(FRAME_INDEX_CL).Bottom + 10)
+        frame(FRAME_INDEX_RPM).Size = New Point(frame(FRAME_INDEX_CL).Width, CInt(height + 40))
+        frame(FRAME_INDEX_TPS).Location = New Point(frame(FRAME_INDEX_BOOST).Left, frame(FRAME_INDEX_BOOST).Bottom + 10)
+        frame(FRAME_INDEX_TPS).Size = New Point(frame(FRAME_INDEX_BOOST).Width, frame(FRAME_INDEX_CL).Height)
 
         ' The open-loop frame title depends on the closed-loop enable. It is set here because
         ' UpdateText has not run yet.
         fixOpenLoop()
 
         ' The column is made 2 px narrower than the grid so no horizontal scroll bar appears.
-        boostGrid.Width = frame(1).Width - 20
+        boostGrid.Width = frame(FRAME_INDEX_BOOST).Width - 20
         boostGrid.Columns(0).Width = boostGrid.Width - 2
-        tpsGrid.Width = frame(3).Width - 20
+        tpsGrid.Width = frame(FRAME_INDEX_TPS).Width - 20
         tpsGrid.Columns(0).Width = tpsGrid.Width - 2
 
         ' The tab control fills the client width to the right of the live data grid, with 10 px
@@ -609,23 +609,23 @@ Public Class frmBoost
 
         'setup Basic Grid
         offset = 15
-        With frame(5)
+        With frame(FRAME_INDEX_SETUP)
             .Text = "Setup"
-            .Location = New Point(frame(0).Right + 10, (frame(0).Top))
+            .Location = New Point(frame(FRAME_INDEX_OL).Right + 10, (frame(FRAME_INDEX_OL).Top))
             .Width = 250
-            .Height = frame(3).Bottom - frame(0).Top - offset
+            .Height = frame(FRAME_INDEX_TPS).Bottom - frame(FRAME_INDEX_OL).Top - offset
         End With
 
         ' Channel Defintion
         myChannelLabel = New Label
-        frame(5).Controls.Add(myChannelLabel)
+        frame(FRAME_INDEX_SETUP).Controls.Add(myChannelLabel)
         With myChannelLabel
             .AutoSize = True
             .Text = "Channel"
             .Location = New Point(10, 20)
         End With
         myChannelCombo = New MyComboBox
-        frame(5).Controls.Add(myChannelCombo)
+        frame(FRAME_INDEX_SETUP).Controls.Add(myChannelCombo)
         With myChannelCombo
             .MyFormatFlag = TextFormatFlags.HorizontalCenter
             .Items.Clear()
@@ -637,20 +637,20 @@ Public Class frmBoost
             Next col
             ' Right-aligned with a 10 px margin. LabelToTextBoxOffset lines the box text up with
             ' its label.
-            .Location = New Point(frame(5).Width - .Width - 10, myChannelLabel.Top - LabelToTextBoxOffset)
+            .Location = New Point(frame(FRAME_INDEX_SETUP).Width - .Width - 10, myChannelLabel.Top - LabelToTextBoxOffset)
             AddHandler .SelectedIndexChanged, AddressOf mychannelCombo_SelectedIndexChanged
         End With
 
         ' filter
         myFilterLabel = New Label
-        frame(5).Controls.Add(myFilterLabel)
+        frame(FRAME_INDEX_SETUP).Controls.Add(myFilterLabel)
         With myFilterLabel
             .AutoSize = True
             .Text = "Filter"
             .Location = New Point(10, myChannelLabel.Bottom + 10)
         End With
         myFilterCombo = New MyComboBox
-        frame(5).Controls.Add(myFilterCombo)
+        frame(FRAME_INDEX_SETUP).Controls.Add(myFilterCombo)
         With myFilterCombo
             .MyFormatFlag = TextFormatFlags.HorizontalCenter
             .Items.Clear()
@@ -659,14 +659,14 @@ Public Class frmBoost
             For col = 0 To UBound(filterTypeArray)
                 .Items.Add(filterTypeArray(col))
             Next col
-            .Location = New Point(frame(5).Width - .Width - 10, myFilterLabel.Top - LabelToTextBoxOffset)
+            .Location = New Point(frame(FRAME_INDEX_SETUP).Width - .Width - 10, myFilterLabel.Top - LabelToTextBoxOffset)
             AddHandler .SelectedIndexChanged, AddressOf myFilterCombo_SelectedIndexChanged
         End With
 
         ' duty cycle
         For i = 0 To UBound(myLabel)
             myLabel(i) = New Label
-            frame(5).Controls.Add(myLabel(i))
+            frame(FRAME_INDEX_SETUP).Controls.Add(myLabel(i))
             With myLabel(i)
                 .AutoSize = True
             End With
@@ -686,13 +686,13 @@ Public Class frmBoost
 
         For i = 0 To UBound(myText)
             myText(i) = New MyTextBox
-            frame(5).Controls.Add(myText(i))
+            frame(FRAME_INDEX_SETUP).Controls.Add(myText(i))
             With myText(i)
                 .TextAlign = HorizontalAlignment.Center
                 .Width = 80
                 ' The Tag gives myText_LostFocus the index that chooses which setting to write.
                 .Tag = i
-                .Location = New Point(frame(5).Width - .Width - 10, myLabel(i).Top - LabelToTextBoxOffset)
+                .Location = New Point(frame(FRAME_INDEX_SETUP).Width - .Width - 10, myLabel(i).Top - LabelToTextBoxOffset)
                 AddHandler .LostFocus, AddressOf myText_LostFocus
             End With
         Next
@@ -745,8 +745,8 @@ Public Class frmBoost
         afFrame = New MyFrameBox
         basicTab.Controls.Add(afFrame)
         afFrame.Text = "Auto Fill"
-        afFrame.Location = New Point(frame(2).Right + 10, frame(2).Top - offset)
-        afFrame.Size = New Point(frame(5).Width, frame(2).Height + offset)
+        afFrame.Location = New Point(frame(FRAME_INDEX_RPM).Right + 10, frame(FRAME_INDEX_RPM).Top - offset)
+        afFrame.Size = New Point(frame(FRAME_INDEX_SETUP).Width, frame(FRAME_INDEX_RPM).Height + offset)
 
         For row = 0 To 2
             afButton(row) = New Button
@@ -833,10 +833,10 @@ Public Class frmBoost
             AddHandler speedText(i).LostFocus, AddressOf speedTextLostFocus
         Next
 
-        speedLabel(0).Text = "Min Speed"
-        speedLabel(1).Text = "Boost Compensation (%) at Min Speed"
-        speedLabel(2).Text = "Max Speed"
-        speedLabel(3).Text = "Boost Compensation (%) at Max Speed"
+        speedLabel(SPEED_INDEX_MIN_S).Text = "Min Speed"
+        speedLabel(SPEED_INDEX_MIN_C).Text = "Boost Compensation (%) at Min Speed"
+        speedLabel(SPEED_INDEX_MAX_S).Text = "Max Speed"
+        speedLabel(SPEED_INDEX_MAX_C).Text = "Boost Compensation (%) at Max Speed"
 
         speedEnable.Location = New Point(10, 20)
         speedLabel(0).Location = New Point(10, speedEnable.Bottom + 10)
@@ -898,9 +898,9 @@ Public Class frmBoost
     End Sub
     Private Sub fixOpenLoop()
         If engineData.bcClosedLoopEnable > 0 Then
-            frame(0).Text = "Feedforward Duty Cycle (%)"
+            frame(FRAME_INDEX_OL).Text = "Feedforward Duty Cycle (%)"
         Else
-            frame(0).Text = "Open Loop Duty Cycle (%)"
+            frame(FRAME_INDEX_OL).Text = "Open Loop Duty Cycle (%)"
         End If
     End Sub
     Private Sub updateInfoText()

@@ -209,8 +209,8 @@ Partial Public Class frmGear
         Else
             b = False
         End If
-        minVolt(0).Enabled = b
-        maxVolt(0).Enabled = b
+        minVolt(GEAR_INDEX_N).Enabled = b
+        maxVolt(GEAR_INDEX_N).Enabled = b
 
 
         If (frmGlobal.engineData.gearEnable(0) And 2) Then
@@ -222,8 +222,8 @@ Partial Public Class frmGear
         Else
             b = False
         End If
-        minVolt(9).Enabled = b
-        maxVolt(9).Enabled = b
+        minVolt(GEAR_INDEX_R).Enabled = b
+        maxVolt(GEAR_INDEX_R).Enabled = b
 
         Dim j As Integer
         Dim mask As Byte
@@ -271,15 +271,15 @@ Partial Public Class frmGear
 
         ' gearEnable(0) bit 0 is Neutral and bit 1 is Reverse.
         If (frmGlobal.engineData.gearEnable(0) And 1) Then
-            gearCheck(0).Checked = True
+            gearCheck(GEAR_INDEX_N).Checked = True
         Else
-            gearCheck(0).Checked = False
+            gearCheck(GEAR_INDEX_N).Checked = False
         End If
 
         If (frmGlobal.engineData.gearEnable(0) And 2) Then
-            gearCheck(9).Checked = True
+            gearCheck(GEAR_INDEX_R).Checked = True
         Else
-            gearCheck(9).Checked = False
+            gearCheck(GEAR_INDEX_R).Checked = False
         End If
 
         Dim j As Integer
@@ -415,10 +415,10 @@ Partial Public Class frmGear
             ' and 3 checked give gearEnable(1) = 0x05; Neutral plus Reverse give gearEnable(0) =
             ' 3.
             temp = 0
-            If gearCheck(0).Checked Then
+            If gearCheck(GEAR_INDEX_N).Checked Then
                 temp = 1
             End If
-            If gearCheck(9).Checked Then
+            If gearCheck(GEAR_INDEX_R).Checked Then
                 temp += 2
             End If
             Debug.Print("enable(0) " & Hex(temp))

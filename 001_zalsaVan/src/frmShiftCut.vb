@@ -495,13 +495,13 @@ Public Partial Class frmShiftCut
 
         ' The combo constant minus one gives the cut-time element. It is the same mapping as in
         ' myComboSelectedIndexChanged.
-        myCombo(1).SelectedIndex = engineData.shiftCutCutTimeIndex(MY_COMBO_INDEX_GEAR_1_2 - 1)
-        myCombo(2).SelectedIndex = engineData.shiftCutCutTimeIndex(MY_COMBO_INDEX_GEAR_2_3 - 1)
-        myCombo(3).SelectedIndex = engineData.shiftCutCutTimeIndex(MY_COMBO_INDEX_GEAR_3_4 - 1)
-        myCombo(4).SelectedIndex = engineData.shiftCutCutTimeIndex(MY_COMBO_INDEX_GEAR_4_5 - 1)
-        myCombo(5).SelectedIndex = engineData.shiftCutCutTimeIndex(MY_COMBO_INDEX_GEAR_5_6 - 1)
-        myCombo(6).SelectedIndex = engineData.shiftCutCutTimeIndex(MY_COMBO_INDEX_GEAR_6_7 - 1)
-        myCombo(7).SelectedIndex = engineData.shiftCutCutTimeIndex(MY_COMBO_INDEX_GEAR_7_8 - 1)
+        myCombo(MY_COMBO_INDEX_GEAR_1_2).SelectedIndex = engineData.shiftCutCutTimeIndex(MY_COMBO_INDEX_GEAR_1_2 - 1)
+        myCombo(MY_COMBO_INDEX_GEAR_2_3).SelectedIndex = engineData.shiftCutCutTimeIndex(MY_COMBO_INDEX_GEAR_2_3 - 1)
+        myCombo(MY_COMBO_INDEX_GEAR_3_4).SelectedIndex = engineData.shiftCutCutTimeIndex(MY_COMBO_INDEX_GEAR_3_4 - 1)
+        myCombo(MY_COMBO_INDEX_GEAR_4_5).SelectedIndex = engineData.shiftCutCutTimeIndex(MY_COMBO_INDEX_GEAR_4_5 - 1)
+        myCombo(MY_COMBO_INDEX_GEAR_5_6).SelectedIndex = engineData.shiftCutCutTimeIndex(MY_COMBO_INDEX_GEAR_5_6 - 1)
+        myCombo(MY_COMBO_INDEX_GEAR_6_7).SelectedIndex = engineData.shiftCutCutTimeIndex(MY_COMBO_INDEX_GEAR_6_7 - 1)
+        myCombo(MY_COMBO_INDEX_GEAR_7_8).SelectedIndex = engineData.shiftCutCutTimeIndex(MY_COMBO_INDEX_GEAR_7_8 - 1)
 
         typeCombo.SelectedIndex = engineData.shiftCutType
 
@@ -663,7 +663,7 @@ Public Partial Class frmShiftCut
             Dim myLeft As Integer
             ' The type combo ends 40 px short of the combo column's right edge. The angle box and
             ' its caption sit to its right, with the caption directly above the box.
-            myLeft = myCombo(0).Right - typeCombo.Width - 40
+            myLeft = myCombo(MY_COMBO_INDEX_DELAY).Right - typeCombo.Width - 40
             typeCombo.Location = New Point(myLeft, myLabel(0).Top - LabelToTextBoxOffset)
 
             fixedIgnitionAngle.Location = New Point(typeCombo.Right + 10, typeCombo.Top)

@@ -116,15 +116,15 @@ Public Class frmVdmData
             .Item(0, 0).Value = "Name"
             .Item(1, 0).Value = "Data"
 
-            .Item(0, 1).Value = "Accel X (g's)"
-            .Item(0, 2).Value = "Accel Y (g's)"
-            .Item(0, 3).Value = "Accel Z (g's)"
+            .Item(0, DATA_ROW_ACCEL_X).Value = "Accel X (g's)"
+            .Item(0, DATA_ROW_ACCEL_Y).Value = "Accel Y (g's)"
+            .Item(0, DATA_ROW_ACCEL_Z).Value = "Accel Z (g's)"
 
-            .Item(0, 5).Value = "Gyro X (deg/sec)"
-            .Item(0, 6).Value = "Gyro Y (deg/sec)"
-            .Item(0, 7).Value = "Gyro Z (deg/sec)"
+            .Item(0, DATA_ROW_GYRO_X).Value = "Gyro X (deg/sec)"
+            .Item(0, DATA_ROW_GYRO_Y).Value = "Gyro Y (deg/sec)"
+            .Item(0, DATA_ROW_GYRO_Z).Value = "Gyro Z (deg/sec)"
 
-            .Item(0, 9).Value = "GPS Valid"
+            .Item(0, DATA_ROW_VALID).Value = "GPS Valid"
             .Item(0, DATA_ROW_SPEED).Value = "GPS: Ground Speed (MPH)"
             .Item(0, DATA_ROW_LATITUDE).Value = "GPS: Latitude"
             .Item(0, DATA_ROW_LONGITUDE).Value = "GPS: Longitude"

@@ -145,7 +145,7 @@ Public Class frmGrid
             Next
             ' The column is 10% wider than the widest text: a 200 pixel name gives a 220 pixel
             ' column.
-            grid.Columns(0).Width = maxWidth * 1.1
+            grid.Columns(FILE_NAME_COLUMN).Width = maxWidth * 1.1
 
             ' The Name column is never narrower than its header text.
             nameSize = e.Graphics.MeasureString("Name", grid.Font)
@@ -158,7 +158,7 @@ Public Class frmGrid
                     End If
                 Next
             Next
-            grid.Columns(1).Width = maxWidth * 1.1
+            grid.Columns(NAME_COLUMN).Width = maxWidth * 1.1
         End If
     End Sub
     Function FindSelected() As Integer()
